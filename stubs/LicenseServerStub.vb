@@ -41,9 +41,11 @@ Module LicenseServerStub
                 Next
                 Dim body(length - 1) As Byte
                 Dim got As Integer = 0
-                While got < length
-                    got += stream.Read(body, got, length - got)
-                End While
+                Do While got < length
+                    Dim n As Integer = stream.Read(body, got, length - got)
+                    If n = 0 Then Exit Do
+                    got += n
+                Loop
                 Dim answer() As Byte = enc.GetBytes(Refuse(Encoding.ASCII.GetString(body)))
                 Send(stream, "HTTP/1.1 200 OK" & vbCrLf & "Content-Type: text/plain; charset=shift_jis" & vbCrLf &
                      "Content-Length: " & answer.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
