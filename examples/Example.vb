@@ -29,8 +29,9 @@ Module Example
             Case "Avoid"
                 Console.WriteLine("returned: " & client.Avoid(a(1), a(2), a(3), a(4), a(5), a(6)))
             Case "CheckDateLimit"
-                Console.WriteLine("returned: " & client.CheckDateLimit(a(1), a(2), a(3), a(4), a(5), a(6), retMsg, text, modeFlag))
-                Console.WriteLine("lim_date: " & retMsg & vbLf & "now_date: " & text & vbLf & "ModeFlag: " & modeFlag)
+                Dim limDate As String = ""
+                Console.WriteLine("returned: " & client.CheckDateLimit(a(1), a(2), a(3), a(4), a(5), a(6), limDate, text, modeFlag))
+                Console.WriteLine("lim_date: " & limDate & vbLf & "now_date: " & text & vbLf & "ModeFlag: " & modeFlag)
             Case "CheckTimeDifference"
                 Dim diff As Long = 0
                 Console.WriteLine("returned: " & client.CheckTimeDifference(a(1), a(2), a(3), a(4), a(5), a(6), diff, text, modeFlag))
