@@ -720,11 +720,11 @@ Public Class GardeniaLicenseClient
             'バイト型配列に変換
             Dim srcData As Byte() = System.Text.Encoding.UTF8.GetBytes(strSrc)
             'バイト型配列に変換
-            Dim entoriData As Byte() = System.Text.Encoding.UTF8.GetBytes("GARDENIA")
+            Dim entropyData As Byte() = System.Text.Encoding.UTF8.GetBytes("GARDENIA")
 
             'Base64で表す
             Return System.Convert.ToBase64String(System.Security.Cryptography.ProtectedData.Protect(srcData, _
-                entoriData, System.Security.Cryptography.DataProtectionScope.CurrentUser))
+                entropyData, System.Security.Cryptography.DataProtectionScope.CurrentUser))
 
         Catch ex As System.Exception
             Return ""
@@ -741,14 +741,13 @@ Public Class GardeniaLicenseClient
         Try
             'strSrc は Base64で表された暗号化されている文字列を復号化
             Dim encData As Byte() = System.Convert.FromBase64String(strSrc)
-            Dim entoriData As Byte() = System.Text.Encoding.UTF8.GetBytes("GARDENIA")
+            Dim entropyData As Byte() = System.Text.Encoding.UTF8.GetBytes("GARDENIA")
 
             '復号化
-            Dim decryptdData As Byte() = System.Security.Cryptography.ProtectedData.Unprotect(encData, _
-                entoriData, System.Security.Cryptography.DataProtectionScope.CurrentUser)
+            Dim decryptedData As Byte() = System.Security.Cryptography.ProtectedData.Unprotect(encData, _
+                entropyData, System.Security.Cryptography.DataProtectionScope.CurrentUser)
 
-            Dim retStr As String = System.Text.Encoding.UTF8.GetString(decryptdData)
-            Return retStr
+            Return System.Text.Encoding.UTF8.GetString(decryptedData)
 
         Catch ex As System.Exception
             Return ""
