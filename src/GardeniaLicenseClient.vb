@@ -823,10 +823,10 @@ Public Class GardeniaLicenseClient
             ByVal strName As String) As String
 
         Try
-            Dim createdKey As RegistryKey = _
+            Dim openedKey As RegistryKey = _
                 Registry.CurrentUser.OpenSubKey(strSubKey)
-            Dim o As Object = createdKey.GetValue(strName)
-            createdKey.Close()
+            Dim o As Object = openedKey.GetValue(strName)
+            openedKey.Close()
 
             Return o
 
